@@ -339,6 +339,49 @@ Public Class Form1
         Return value
     End Function
 
+    ''' <summary>
+    ''' Walks the driver's bindings and keeps the name of the first wireless adapter in DeviceName.
+    ''' DeviceName stays empty when there is none.
+    ''' </summary>
+    Public Sub GetNDISUIODeviceName()
+        Dim ret As Integer = 0
+        Dim BytesReturned As Integer = 0
+        Dim BindingIndex As Integer = 0
+
+        Do
+            Dim QueryBindingBuffer As NDISUIO_QUERY_BINDING = New NDISUIO_QUERY_BINDING(1024)
+            QueryBindingBuffer.BindingIndex = BindingIndex
+            If QueryBinding(hNdis, IOCTL_NDISUIO_QUERY_BINDING, QueryBindingBuffer.bBuffer(0), QueryBindingBuffer.bBuffer.Length, QueryBindingBuffer.bBuffer(0), QueryBindingBuffer.bBuffer.Length, BytesReturned, ret) = False Then
+                ' Past the last binding the driver answers ERROR_NO_MORE_ITEMS. Any other error ends
+                ' the walk as well, as the next index would meet it again; the timer tries again.
+                Exit Do
+            End If
+
+            ' The name's length is in bytes and counts its terminating NUL.
+            Dim name As String = ""
+            For offset As Integer = QueryBindingBuffer.DeviceNameOffset To QueryBindingBuffer.DeviceNameOffset + QueryBindingBuffer.DeviceNameLength - 2 Step 2
+                If QueryBindingBuffer(offset) = ChrW(0) Then
+                    Exit For
+                End If
+                name = name + QueryBindingBuffer(offset)
+            Next
+
+            Dim QueryMedium As NDISUIO_QUERY_OID = New NDISUIO_QUERY_OID(name, 4)
+            QueryMedium.Oid = OID_GEN_PHYSICAL_MEDIUM
+            Dim medium As Integer = NDIS_PHYSICAL_MEDIUM.NdisPhysicalMediumUnspecified
+            If GetOidValue(hNdis, IOCTL_NDISUIO_QUERY_OID_VALUE, QueryMedium.bBuffer(0), QueryMedium.bBuffer.Length, QueryMedium.bBuffer(0), QueryMedium.bBuffer.Length, BytesReturned, ret) Then
+                medium = QueryMedium.Data
+            End If
+            QueryMedium.Free()
+
+            If medium = NDIS_PHYSICAL_MEDIUM.NdisPhysicalMediumWirelessLan Then
+                DeviceName = name
+                Exit Do
+            End If
+            BindingIndex += 1
+        Loop
+    End Sub
+
     Dim eventWnd As EventWindow
 
     ''' <summary>
