@@ -180,8 +180,8 @@ Public Class Form1
     ''' Worked example: (&amp;H12 &lt;&lt; 16) Or (&amp;H203 &lt;&lt; 2) = &amp;H12080C. The same
     ''' formula gives &amp;H120804 for &amp;H201 below.
     ''' </summary>
-    Public IOCTL_NDISUIO_QUERY_BINDING As Integer = CTL_CODE(FILE_DEVICE_NETWORK, &H203, 0, 0)
-    Public IOCTL_NDISUIO_QUERY_OID_VALUE As Integer = CTL_CODE(FILE_DEVICE_NETWORK, &H201, 0, 0)
+    Public IOCTL_NDISUIO_QUERY_BINDING As Integer = CTL_CODE(FILE_DEVICE_NETWORK, &H203, METHOD_BUFFERED, FILE_ANY_ACCESS)
+    Public IOCTL_NDISUIO_QUERY_OID_VALUE As Integer = CTL_CODE(FILE_DEVICE_NETWORK, &H201, METHOD_BUFFERED, FILE_ANY_ACCESS)
     Public hNdis As Long
     Public DeviceName As String = ""
 
