@@ -42,7 +42,7 @@ Public Class Form1
 
         Public Sub New(ByVal size As Integer)
             ' ReDim takes an upper bound, so the buffer holds size + 1 bytes.
-            ReDim bBuffer(CInt(size))
+            ReDim bBuffer(size)
         End Sub
 
         Public WriteOnly Property BindingIndex() As Integer
@@ -187,7 +187,7 @@ Public Class Form1
 
 
     Private Function CTL_CODE(ByVal DeviceType As Integer, ByVal Func As Integer, ByVal Method As Integer, ByVal Access As Integer) As Integer
-        Return CInt((DeviceType << 16) Or (Access << 14) Or (Func << 2) Or Method)
+        Return (DeviceType << 16) Or (Access << 14) Or (Func << 2) Or Method
     End Function
 
 
@@ -222,7 +222,7 @@ Public Class Form1
         Dim ptrTitle As IntPtr = Memory.StringToHLocalUni(menustr)
         ' Position -1 with MF_BYPOSITION appends the item. The item id OID_EXIT comes back as
         ' WParam of WM_COMMAND.
-        Dim ret2 As Boolean = InsertMenu(hPopupMenu, -1, MF_BYPOSITION, OID_EXIT, ptrTitle)
+        InsertMenu(hPopupMenu, -1, MF_BYPOSITION, OID_EXIT, ptrTitle)
         Memory.FreeHLocal(ptrTitle)
 
         ' The menu is shown with eventWnd as owner, so its WM_COMMAND arrives there and is
@@ -333,7 +333,7 @@ Public Class Form1
 
         ' If the query fails, offset 8 is still zero from ReDim, so the value becomes 0 and shows
         ' the "no signal" icon.
-        value = (QuerySignal.Data)
+        value = QuerySignal.Data
         QuerySignal.Free()
 
         Return value
