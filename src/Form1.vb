@@ -295,7 +295,7 @@ Public Class Form1
             ' The shell is called only when the icon actually changes, not on every tick.
             If newIcon <> hIcon Then
                 hIcon = newIcon
-                ModifyNotifyICon(eventWnd, hIcon)
+                ModifyNotifyIcon(eventWnd, hIcon)
             End If
 
             ' At level 0 the tooltip keeps its previous text, so after signal loss it still shows
@@ -582,7 +582,7 @@ Public Class Form1
 
     End Sub
 
-    Public Shared Sub ModifyNotifyICon( _
+    Public Shared Sub ModifyNotifyIcon( _
     ByVal notifyWindow As MessageWindow, _
     ByVal icon As IntPtr)
 
