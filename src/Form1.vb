@@ -220,9 +220,9 @@ Public Class Form1
         ' InsertMenu copies the string into the menu, so the unmanaged buffer can be freed right
         ' after the call.
         Dim ptrTitle As IntPtr = Memory.StringToHLocalUni(menustr)
-        ' Position -1 with MF_BYPOSITION appends the item. The item id OID_EXIT comes back as
+        ' Position -1 with MF_BYPOSITION appends the item. The item id IDM_EXIT comes back as
         ' WParam of WM_COMMAND.
-        InsertMenu(hPopupMenu, -1, MF_BYPOSITION, OID_EXIT, ptrTitle)
+        InsertMenu(hPopupMenu, -1, MF_BYPOSITION, IDM_EXIT, ptrTitle)
         Memory.FreeHLocal(ptrTitle)
 
         ' The menu is shown with eventWnd as owner, so its WM_COMMAND arrives there and is
@@ -413,7 +413,7 @@ Public Class Form1
             End Select
         ElseIf m.Msg = WM_COMMAND Then
             Select Case m.WParam
-                Case OID_EXIT
+                Case IDM_EXIT
                     Me.Close()
             End Select
         End If
@@ -661,5 +661,5 @@ Public Class Form1
     Public Const Y_BOTTOM As Integer = 294
     Dim hPopupMenu As IntPtr
 
-    Public Const OID_EXIT As Integer = 4001
+    Public Const IDM_EXIT As Integer = 4001
 End Class
