@@ -1,5 +1,5 @@
 ''' <summary>
-''' The rules that the jobs rest on, inside Form1: the signal bands and the walk over the bindings.
+''' The rules inside Form1 that the program rests on: the signal bands and the walk over the bindings.
 ''' </summary>
 Public Class RuleTests
 

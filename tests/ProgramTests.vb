@@ -1,7 +1,7 @@
 ''' <summary>
-''' Each job, through the program as it runs: one short test a job.
+''' What the program does, through the program as it runs.
 ''' </summary>
-Public Class JobTests
+Public Class ProgramTests
 
     Private Shared ReadOnly Wired As String() = {"lo", "eth0", "wlan0"}
 
